@@ -1,0 +1,193 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports Xunit
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+'白穴と黒穴のフォームを、利用者と同じメニュー・ボタン・ドラッグで動かすテスト
+Public Class Holes
+    Implements IDisposable
+
+    Private ReadOnly siro As New wh.Form1
+    Private ReadOnly kuro As New Kuro
+    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName()) & "/"
+
+    Public Sub New()
+        Directory.CreateDirectory(dir)
+        siro.Show()    'Load で待受スレッドが始まる
+        kuro.Show()
+        Assert.True(WaitFor(Function() Listening()))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        kuro.Close()
+        siro.Close()   '待受スレッドが終わり、ポートが空くまで待つ
+        Assert.True(WaitFor(Function() Not Listening()))
+        Directory.Delete(dir, True)
+    End Sub
+
+    <Fact>
+    Public Sub TwoDroppedFilesArriveInTheSaveFolder()
+        SetFolder(dir)
+        Answer("localhost", kuro.MenuItem1)
+        For Each f In New String() {"a.txt", "白穴へ.bin"}
+            Dim data(2049 + f.Length * 1000) As Byte
+            Call New Random(f.Length).NextBytes(data)
+            Dim src = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+            Directory.CreateDirectory(src)
+            File.WriteAllBytes(Path.Combine(src, f), data)
+            Assert.Equal(DragDropEffects.Copy, kuro.DropFile(Path.Combine(src, f)))
+            Assert.True(WaitFor(Function() File.Exists(dir & f) AndAlso New FileInfo(dir & f).Length = data.Length))
+            Assert.Equal(data, File.ReadAllBytes(dir & f))
+            Directory.Delete(src, True)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub NamesWithAFolderPartOrEmptyAreNotWritten()
+        SetFolder(dir)
+        Dim outside = Path.GetRandomFileName()
+        Send("../" & outside, {1, 2, 3})
+        Send("", {4, 5, 6})
+        Send("ok.txt", {7})   '順に処理されるので、これが届けば前の二つも済んでいる
+        Assert.True(WaitFor(Function() File.Exists(dir & "ok.txt")))
+        Assert.Equal({dir & "ok.txt"}, Directory.GetFileSystemEntries(dir))
+        Assert.False(File.Exists(Path.Combine(Path.GetTempPath(), outside)))
+    End Sub
+
+    <Fact>
+    Public Sub SearchDatagramIsAnswered()
+        Using u As New UdpClient("localhost", 15055)
+            u.Client.ReceiveTimeout = 5000
+            u.Send({0}, 1)
+            Dim from As IPEndPoint = Nothing
+            Dim reply As Byte() = Nothing
+            Assert.True(WaitFor(Function() u.Available > 0))
+            reply = u.Receive(from)
+            Assert.Equal(1, reply.Length)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CancelKeepsTheFolderAndOkTakesTheBox()
+        siro.MenuItem1.PerformClick()
+        Assert.True(siro.Panel1.Visible)
+        Assert.Equal("\Storage Card\", siro.TextBox1.Text)
+        siro.TextBox1.Text = dir
+        siro.Button2.PerformClick()   'キャンセル
+        Assert.False(siro.Panel1.Visible)
+        siro.MenuItem1.PerformClick()
+        Assert.Equal("\Storage Card\", siro.TextBox1.Text)
+        SetFolder(dir)
+        siro.MenuItem1.PerformClick()
+        Assert.Equal(dir, siro.TextBox1.Text)
+    End Sub
+
+    <Fact>
+    Public Sub CancelInTheInputBoxClearsTheReceiver()
+        Assert.Equal("黒穴 [転送先未設定]", kuro.Text)
+        Assert.Equal(DragDropEffects.None, kuro.DropFile("x"))
+        Answer("localhost", kuro.MenuItem1)
+        Assert.Equal("黒穴 [localhost]", kuro.Text)
+        Answer(Nothing, kuro.MenuItem1)
+        Assert.Equal("黒穴 [転送先未設定]", kuro.Text)
+        Assert.Equal(DragDropEffects.None, kuro.DropFile("x"))
+    End Sub
+
+    <Fact>
+    Public Sub ClosingEndsTheListenerAndFreesThePort()
+        siro.Close()
+        Assert.True(WaitFor(Function() Not Listening()))
+        Dim l As New TcpListener(IPAddress.Any, 15055)
+        l.Start()
+        l.Stop()
+        Call New UdpClient(15055).Close()
+    End Sub
+
+    '保存先の欄に folder を入れて OK を押す
+    Private Sub SetFolder(ByVal folder As String)
+        siro.MenuItem1.PerformClick()
+        siro.TextBox1.Text = folder
+        siro.Button1.PerformClick()
+    End Sub
+
+    '黒穴と同じ見出しで、name と data を白穴に送る
+    Private Shared Sub Send(ByVal name As String, ByVal data As Byte())
+        Dim nameBytes(1024) As Byte
+        Dim n = Text.Encoding.Unicode.GetBytes(name, 0, name.Length, nameBytes, 0)
+        Using c As New TcpClient("localhost", 15055), s = c.GetStream()
+            s.WriteByte(CByte(n))
+            s.Write(BitConverter.GetBytes(CLng(data.Length)), 0, 8)
+            s.Write(nameBytes, 0, nameBytes.Length)
+            s.Write(data, 0, data.Length)
+        End Using
+    End Sub
+End Class
+
+Public Module Helpers
+    'cond が成り立つまで (最長 10 秒) メッセージを処理しながら待つ
+    Public Function WaitFor(ByVal cond As Func(Of Boolean)) As Boolean
+        Dim limit = Now.AddSeconds(10)
+        Do Until cond()
+            If Now > limit Then Return False
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Loop
+        Return True
+    End Function
+
+    Public Function Listening() As Boolean
+        Return NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpListeners().Any(Function(p) p.Port = 15055)
+    End Function
+
+    'menu を押して開いた入力ボックスに text を入れて OK を押す (text が Nothing ならキャンセル)
+    Public Sub Answer(ByVal text As String, ByVal menu As MenuItem)
+        Using t As New Timer With {.Interval = 100}
+            AddHandler t.Tick, Sub()
+                                   For Each box As Form In Application.OpenForms
+                                       If box.AcceptButton Is Nothing Then Continue For
+                                       t.Stop()
+                                       If text Is Nothing Then
+                                           box.CancelButton.PerformClick()
+                                       Else
+                                           box.Controls.OfType(Of TextBox)().First().Text = text
+                                           box.AcceptButton.PerformClick()
+                                       End If
+                                       Exit For
+                                   Next
+                               End Sub
+            t.Start()
+            menu.PerformClick()
+        End Using
+    End Sub
+End Module
+
+'黒穴のフォームに、利用者のドラッグ＆ドロップとダブルクリックを渡す
+Public Class Kuro
+    Inherits bh.Form1
+
+    Public Function DropFile(ByVal file As String) As DragDropEffects
+        Dim e As New DragEventArgs(New DataObject(DataFormats.FileDrop, New String() {file}), 0, 0, 0, DragDropEffects.All, DragDropEffects.None)
+        OnDragEnter(e)
+        If e.Effect <> DragDropEffects.None Then OnDragDrop(e)
+        Return e.Effect
+    End Function
+
+    Public Sub DoubleClickWindow()
+        OnDoubleClick(EventArgs.Empty)
+    End Sub
+End Class
+
+'検索 (B2): tests/run が白穴を別のネットワーク名前空間に置き、その白穴のアドレスを hosts で siro と名付けてから走らせる
+<Trait("Job", "B2")>
+Public Class Search
+    <Fact>
+    Public Sub DoubleClickFindsTheReceiver()
+        Using kuro As New Kuro
+            kuro.Show()
+            kuro.DoubleClickWindow()
+            Assert.Equal("黒穴 [siro]", kuro.Text)
+        End Using
+    End Sub
+End Class
