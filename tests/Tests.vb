@@ -31,16 +31,14 @@ Public Class Holes
     Public Sub TwoDroppedFilesArriveInTheSaveFolder()
         SetFolder(dir)
         Answer("localhost", kuro.MenuItem1)
+        Dim src = Directory.CreateDirectory(dir & "src").FullName & "/"
         For Each f In New String() {"a.txt", "白穴へ.bin"}
-            Dim data(2049 + f.Length * 1000) As Byte
+            Dim data(1025 * f.Length) As Byte
             Call New Random(f.Length).NextBytes(data)
-            Dim src = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-            Directory.CreateDirectory(src)
-            File.WriteAllBytes(Path.Combine(src, f), data)
-            Assert.Equal(DragDropEffects.Copy, kuro.DropFile(Path.Combine(src, f)))
+            File.WriteAllBytes(src & f, data)
+            Assert.Equal(DragDropEffects.Copy, kuro.DropFile(src & f))
             Assert.True(WaitFor(Function() File.Exists(dir & f) AndAlso New FileInfo(dir & f).Length = data.Length))
             Assert.Equal(data, File.ReadAllBytes(dir & f))
-            Directory.Delete(src, True)
         Next
     End Sub
 
@@ -59,13 +57,9 @@ Public Class Holes
     <Fact>
     Public Sub SearchDatagramIsAnswered()
         Using u As New UdpClient("localhost", 15055)
-            u.Client.ReceiveTimeout = 5000
             u.Send({0}, 1)
-            Dim from As IPEndPoint = Nothing
-            Dim reply As Byte() = Nothing
             Assert.True(WaitFor(Function() u.Available > 0))
-            reply = u.Receive(from)
-            Assert.Equal(1, reply.Length)
+            Assert.Equal(1, u.Receive(Nothing).Length)
         End Using
     End Sub
 
