@@ -9,7 +9,7 @@ Imports Xunit
 Public Class Holes
     Implements IDisposable
 
-    Private ReadOnly siro As New wh.Form1
+    Private ReadOnly siro As New Siro
     Private ReadOnly kuro As New Kuro
     Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName()) & "/"
 
@@ -30,7 +30,7 @@ Public Class Holes
     <Fact>
     Public Sub TwoDroppedFilesArriveInTheSaveFolder()
         SetFolder(dir)
-        Answer("localhost", kuro.MenuItem1)
+        Answer("localhost", AddressOf kuro.MenuItem1.PerformClick)
         Dim src = Directory.CreateDirectory(dir & "src").FullName & "/"
         For Each f In New String() {"a.txt", "白穴へ.bin"}
             Dim data(1025 * f.Length) As Byte
@@ -40,6 +40,7 @@ Public Class Holes
             Assert.True(WaitFor(Function() File.Exists(dir & f) AndAlso New FileInfo(dir & f).Length = data.Length))
             Assert.Equal(data, File.ReadAllBytes(dir & f))
         Next
+        Assert.False(siro.RefreshedFromAnotherThread)
     End Sub
 
     <Fact>
@@ -48,8 +49,9 @@ Public Class Holes
         Dim outside = Path.GetRandomFileName()
         Send("../" & outside, {1, 2, 3})
         Send("", {4, 5, 6})
-        Send("ok.txt", {7})   '順に処理されるので、これが届けば前の二つも済んでいる
-        Assert.True(WaitFor(Function() File.Exists(dir & "ok.txt")))
+        Call New TcpClient("localhost", 15055).Close()   '何も送らずに閉じる接続
+        Send("ok.txt", {7})   '順に処理されるので、これが届けば前の三つも済んでいる
+        Assert.True(WaitFor(Function() File.Exists(dir & "ok.txt") AndAlso New FileInfo(dir & "ok.txt").Length = 1))
         Assert.Equal({dir & "ok.txt"}, Directory.GetFileSystemEntries(dir))
         Assert.False(File.Exists(Path.Combine(Path.GetTempPath(), outside)))
     End Sub
@@ -82,9 +84,9 @@ Public Class Holes
     Public Sub CancelInTheInputBoxClearsTheReceiver()
         Assert.Equal("黒穴 [転送先未設定]", kuro.Text)
         Assert.Equal(DragDropEffects.None, kuro.DropFile("x"))
-        Answer("localhost", kuro.MenuItem1)
+        Answer("localhost", AddressOf kuro.MenuItem1.PerformClick)
         Assert.Equal("黒穴 [localhost]", kuro.Text)
-        Answer(Nothing, kuro.MenuItem1)
+        Answer(Nothing, AddressOf kuro.MenuItem1.PerformClick)
         Assert.Equal("黒穴 [転送先未設定]", kuro.Text)
         Assert.Equal(DragDropEffects.None, kuro.DropFile("x"))
     End Sub
@@ -106,14 +108,16 @@ Public Class Holes
         siro.Button1.PerformClick()
     End Sub
 
-    '黒穴と同じ見出しで、name と data を白穴に送る
+    '黒穴と同じ見出しで、name と data を白穴に送る (名前の欄は二つに分かれて届く)
     Private Shared Sub Send(ByVal name As String, ByVal data As Byte())
         Dim nameBytes(1024) As Byte
         Dim n = Text.Encoding.Unicode.GetBytes(name, 0, name.Length, nameBytes, 0)
         Using c As New TcpClient("localhost", 15055), s = c.GetStream()
             s.WriteByte(CByte(n))
             s.Write(BitConverter.GetBytes(CLng(data.Length)), 0, 8)
-            s.Write(nameBytes, 0, nameBytes.Length)
+            s.Write(nameBytes, 0, 500)
+            Threading.Thread.Sleep(200)   'その間に白穴は前半だけを読む
+            s.Write(nameBytes, 500, nameBytes.Length - 500)
             s.Write(data, 0, data.Length)
         End Using
     End Sub
@@ -135,15 +139,15 @@ Public Module Helpers
         Return NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpListeners().Any(Function(p) p.Port = 15055)
     End Function
 
-    'menu を押して開いた入力ボックスに text を入れて OK を押す (text が Nothing ならキャンセル)
-    Public Sub Answer(ByVal text As String, ByVal menu As MenuItem)
+    'click で開いた入力ボックスやメッセージボックスに text を入れて OK を押す (text が Nothing ならキャンセル)
+    Public Sub Answer(ByVal text As String, ByVal click As Action)
         Using t As New Timer With {.Interval = 100}
             AddHandler t.Tick, Sub()
                                    For Each box As Form In Application.OpenForms
                                        If box.AcceptButton Is Nothing Then Continue For
                                        t.Stop()
-                                       If text Is Nothing Then
-                                           box.CancelButton.PerformClick()
+                                       If text Is Nothing Then   'キャンセル、メッセージボックスなら OK
+                                           Call If(box.CancelButton, box.AcceptButton).PerformClick()
                                        Else
                                            box.Controls.OfType(Of TextBox)().First().Text = text
                                            box.AcceptButton.PerformClick()
@@ -152,10 +156,22 @@ Public Module Helpers
                                    Next
                                End Sub
             t.Start()
-            menu.PerformClick()
+            click()
         End Using
     End Sub
 End Module
+
+'白穴のフォーム: 受信スレッドから描き直されたかを覚える
+Public Class Siro
+    Inherits wh.Form1
+
+    Public RefreshedFromAnotherThread As Boolean
+
+    Public Overrides Sub Refresh()
+        If InvokeRequired Then RefreshedFromAnotherThread = True
+        MyBase.Refresh()
+    End Sub
+End Class
 
 '黒穴のフォームに、利用者のドラッグ＆ドロップとダブルクリックを渡す
 Public Class Kuro
@@ -182,6 +198,20 @@ Public Class Search
             kuro.Show()
             kuro.DoubleClickWindow()
             Assert.Equal("黒穴 [siro]", kuro.Text)
+        End Using
+    End Sub
+End Class
+
+'検索 (B2) の失敗: tests/run が黒穴側の名前空間から経路を消してから走らせる
+<Trait("Job", "B2NoRoute")>
+Public Class SearchWithoutRoute
+    <Fact>
+    Public Sub FailedSearchIsReportedAndFreesThePort()
+        Using kuro As New Kuro
+            kuro.Show()
+            Answer(Nothing, AddressOf kuro.DoubleClickWindow)   'ブロードキャストが送れないと知らせる箱を閉じる
+            Assert.Equal("黒穴 [転送先未設定]", kuro.Text)
+            Assert.False(NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveUdpListeners().Any(Function(p) p.Port = 15055))
         End Using
     End Sub
 End Class

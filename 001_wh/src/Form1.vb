@@ -36,10 +36,16 @@ Public Class Form1
 
     Public Sub rePaint_back(ByVal sp As Integer)
         '-- 円再描画 --
+        If Me.InvokeRequired Then   '受信スレッドからの呼び出しはフォームのスレッドで行う (閉じた後は描かない)
+            If Me.IsHandleCreated Then Me.BeginInvoke(New Action(Of Integer)(AddressOf rePaint_back), sp)
+            Return
+        End If
         Dim w2 As Integer
         Dim w As Integer = Me.ClientSize.Width
         Dim h As Integer = Me.ClientSize.Height
         If w > 0 And h > 0 Then
+            If gForm IsNot Nothing Then gForm.Dispose()
+            If imgForm IsNot Nothing Then imgForm.Dispose()
             imgForm = New Bitmap(w, h)
             If w < h Then
                 w2 = w - sp * 2
@@ -47,9 +53,9 @@ Public Class Form1
                 w2 = h - sp * 2
             End If
             gForm = Graphics.FromImage(imgForm)
-            gForm.FillRectangle(New SolidBrush(Color.Black), 0, 0, w, h)
+            gForm.FillRectangle(Brushes.Black, 0, 0, w, h)
             If sp > 0 Then
-                gForm.FillEllipse(New SolidBrush(Color.White), CInt(w / 2 - w2 / 2), CInt(h / 2 - w2 / 2), w2, w2)
+                gForm.FillEllipse(Brushes.White, CInt(w / 2 - w2 / 2), CInt(h / 2 - w2 / 2), w2, w2)
             End If
             Me.Refresh()
         End If
@@ -91,13 +97,13 @@ Public Class Form1
                     Dim FileNameByteNum As Integer = ns.ReadByte()
 
                     'ファイルサイズの読み込み
-                    size = ns.Read(data, 0, 8)
+                    size = ReadFull(ns, data, 8)
                     For size = 0 To 7
                         nFileSize += data(size) * (256 ^ size)
                     Next
                     'ファイル名の読み込み
-                    size = ns.Read(data, 0, data.Length)
-                    PutFile = System.Text.Encoding.Unicode.GetString(data, 0, FileNameByteNum)
+                    size = ReadFull(ns, data, data.Length)
+                    PutFile = System.Text.Encoding.Unicode.GetString(data, 0, Math.Max(FileNameByteNum, 0))
                     If IsPlainFileName(PutFile) Then
                         outputStream = New FileStream(PutDir & PutFile, FileMode.Create)
 
@@ -141,6 +147,15 @@ Public Class Form1
         Catch ex As Exception
             msg = "その他のエラーです" + vbNewLine + ex.ToString
         Finally
+            If outputStream IsNot Nothing Then
+                outputStream.Close()
+            End If
+            If ns IsNot Nothing Then
+                ns.Close()
+            End If
+            If t IsNot Nothing Then
+                t.Close()
+            End If
             outputStream = Nothing
             ns = Nothing
             t = Nothing
@@ -159,6 +174,15 @@ Public Class Form1
             rePaint_back(0)               'エラーの場合背景描画
         End If
     End Sub
+
+    'count バイト揃うか、接続が閉じるまで読む
+    Private Shared Function ReadFull(ByVal ns As NetworkStream, ByVal data As Byte(), ByVal count As Integer) As Integer
+        Dim n As Integer
+        Do
+            n = ns.Read(data, ReadFull, count - ReadFull)
+            ReadFull += n
+        Loop While n > 0 And ReadFull < count
+    End Function
 
     Private Shared Function IsPlainFileName(ByVal name As String) As Boolean
         If name Is Nothing OrElse name.Length = 0 OrElse name = "." OrElse name = ".." Then

@@ -26,29 +26,36 @@ Public Class Form1
         Dim udpCl As UDPClient2
         Dim RemoteIpEndPoint As IPEndPoint
         Dim receiveBytes, DMA As Byte()
-        udpCl = New UDPClient2(15055)
-        ReDim DMA(0)
-        udpCl.Send(DMA, 1, "255.255.255.255", 15055)
-        System.Threading.Thread.Sleep(1000)
-        receiveBytes = udpCl.Receive(RemoteIpEndPoint)
-        ' With no reply at all, SendName keeps its previous value.
-        If Not (receiveBytes Is Nothing) Then
-            SendName = Dns.Resolve(RemoteIpEndPoint.Address.ToString).HostName
-            ' The socket listens on the broadcast port. Only when the first datagram came from
-            ' this computer is the next one taken as the receiver.
-            If UCase(SendName) = UCase(System.Net.Dns.GetHostName) Then
-                receiveBytes = udpCl.Receive(RemoteIpEndPoint)
-                If Not (receiveBytes Is Nothing) Then
-                    SendName = Dns.Resolve(RemoteIpEndPoint.Address.ToString).HostName
+        Try
+            udpCl = New UDPClient2(15055)
+            ReDim DMA(0)
+            udpCl.Send(DMA, 1, "255.255.255.255", 15055)
+            System.Threading.Thread.Sleep(1000)
+            receiveBytes = udpCl.Receive(RemoteIpEndPoint)
+            ' With no reply at all, SendName keeps its previous value.
+            If Not (receiveBytes Is Nothing) Then
+                SendName = Dns.Resolve(RemoteIpEndPoint.Address.ToString).HostName
+                ' The socket listens on the broadcast port. Only when the first datagram came from
+                ' this computer is the next one taken as the receiver.
+                If UCase(SendName) = UCase(System.Net.Dns.GetHostName) Then
+                    receiveBytes = udpCl.Receive(RemoteIpEndPoint)
+                    If Not (receiveBytes Is Nothing) Then
+                        SendName = Dns.Resolve(RemoteIpEndPoint.Address.ToString).HostName
+                    Else
+                        SendName = ""
+                    End If
                 Else
                     SendName = ""
                 End If
-            Else
-                SendName = ""
             End If
-        End If
-        udpCl.Close()
-        udpCl = Nothing
+        Catch ex As Exception
+            MsgBox("その他のエラーです" + vbCrLf + ex.ToString, MsgBoxStyle.Exclamation)
+        Finally
+            If Not udpCl Is Nothing Then
+                udpCl.Close()
+            End If
+            udpCl = Nothing
+        End Try
     End Sub
 
     Public Sub TransFile(ByVal FileName As String, ByVal SendPCName As String)
@@ -128,6 +135,8 @@ Public Class Form1
         h = Me.ClientSize.Height
         ' A minimized window has zero size, and the Bitmap constructor would throw.
         If w > 0 And h > 0 Then
+            If Not gForm Is Nothing Then gForm.Dispose()
+            If Not imgForm Is Nothing Then imgForm.Dispose()
             imgForm = New Bitmap(w, h)
             ' d is the shorter side less sp on each side. For example, 292x273 with sp 50 gives a
             ' 173-pixel circle.
@@ -137,8 +146,8 @@ Public Class Form1
                 d = h - (sp * 2)
             End If
             gForm = Graphics.FromImage(imgForm)
-            gForm.FillRectangle(New SolidBrush(Color.White), 0, 0, w, h)
-            gForm.FillEllipse(New SolidBrush(Color.Black), CInt((w / 2) - (d / 2)), CInt((h / 2) - (d / 2)), d, d)
+            gForm.FillRectangle(Brushes.White, 0, 0, w, h)
+            gForm.FillEllipse(Brushes.Black, CInt((w / 2) - (d / 2)), CInt((h / 2) - (d / 2)), d, d)
             Me.Refresh()
         End If
         ' Lets the new image show before a blocking transfer starts on this thread.
@@ -156,8 +165,8 @@ Public Class Form1
     End Sub
 
     Private Sub Form1_DragEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles MyBase.DragEnter
-        ' Drops are accepted only once a receiver is set.
-        If SendName <> "" Then
+        ' Only files are accepted, and only once a receiver is set.
+        If SendName <> "" And e.Data.GetDataPresent(DataFormats.FileDrop) Then
             e.Effect = DragDropEffects.Copy
             rePaint_back(30)
         End If
