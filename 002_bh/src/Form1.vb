@@ -6,7 +6,7 @@ Imports System.Net.Sockets
 Public Class Form1
 
     Public Sub New()
-        MyBase.new()
+        MyBase.New()
 
         'この呼び出しは Windows フォーム デザイナで必要です。
         InitializeComponent()
@@ -25,11 +25,11 @@ Public Class Form1
     Public Sub Sch_siro()
         Dim udpCl As UDPClient2
         Dim RemoteIpEndPoint As IPEndPoint
-        Dim receiveBytes, DMA As Byte()
+        Dim receiveBytes, sendBytes As Byte()
         Try
             udpCl = New UDPClient2(15055)
-            ReDim DMA(0)
-            udpCl.Send(DMA, 1, "255.255.255.255", 15055)
+            ReDim sendBytes(0)
+            udpCl.Send(sendBytes, 1, "255.255.255.255", 15055)
             System.Threading.Thread.Sleep(1000)
             receiveBytes = udpCl.Receive(RemoteIpEndPoint)
             ' With no reply at all, SendName keeps its previous value.
@@ -59,7 +59,7 @@ Public Class Form1
     End Sub
 
     Public Sub TransFile(ByVal FileName As String, ByVal SendPCName As String)
-        Dim FNbyte(), HeaderByte(), ReadByte(), LenByte() As Byte
+        Dim FNbyte(), ReadByte(), LenByte() As Byte
         Dim CellCount, r As Integer
         Dim foutStream As FileStream
         Dim ClientSocket As TcpClient
@@ -99,7 +99,6 @@ Public Class Form1
                     NetworkStream1.Write(ReadByte, 0, r)
                     ' A read shorter than the buffer is taken as end of file and ends the loop.
                     If r < ReadByte.Length Then Exit Do
-                    r = 0
                     r = foutStream.Read(ReadByte, 0, ReadByte.Length)
                 Loop
                 Exit Do
