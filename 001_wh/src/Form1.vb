@@ -66,7 +66,7 @@ Public Class Form1
         Dim msg As String        'メッセージ
         Dim UDPServer As UDPClient2    'UDPサーバオブジェクト
         Dim remoteEP As IPEndPoint
-        Dim upd_rcv As Byte()       'UDP受信データ
+        Dim udp_rcv As Byte()       'UDP受信データ
         Dim PutFile As String
         Dim nFileSize As Long       'ファイルサイズ
         Dim nRcvSize As Long        '受信済みサイズ
@@ -127,8 +127,8 @@ Public Class Form1
                 End If
 
                 'データがあるか調べてみる
-                upd_rcv = UDPServer.Receive(remoteEP)
-                If upd_rcv IsNot Nothing Then        '受信あり
+                udp_rcv = UDPServer.Receive(remoteEP)
+                If udp_rcv IsNot Nothing Then        '受信あり
                     Dim sendbytes As Byte() = New Byte(0) {}
                     UDPServer.Send(sendbytes, sendbytes.Length, remoteEP)
                 End If
