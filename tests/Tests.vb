@@ -189,8 +189,8 @@ Public Class Kuro
     End Sub
 End Class
 
-'検索 (B2): tests/run が白穴を別のネットワーク名前空間に置き、その白穴のアドレスを hosts で siro と名付けてから走らせる
-<Trait("Job", "B2")>
+'検索: tests/run が白穴を別のネットワーク名前空間に置き、その白穴のアドレスを hosts で siro と名付けてから走らせる
+<Trait("Netns", "Search")>
 Public Class Search
     <Fact>
     Public Sub DoubleClickFindsTheReceiver()
@@ -202,8 +202,8 @@ Public Class Search
     End Sub
 End Class
 
-'検索 (B2) の失敗: tests/run が黒穴側の名前空間から経路を消してから走らせる
-<Trait("Job", "B2NoRoute")>
+'検索の失敗: tests/run が黒穴側の名前空間から経路を消してから走らせる
+<Trait("Netns", "NoRoute")>
 Public Class SearchWithoutRoute
     <Fact>
     Public Sub FailedSearchIsReportedAndFreesThePort()
