@@ -61,10 +61,10 @@ Public Class Form1
     Public Sub TransFile(ByVal FileName As String, ByVal SendPCName As String)
         Dim FNbyte(), ReadByte(), LenByte() As Byte
         Dim CellCount, r As Integer
-        Dim foutStream As FileStream
+        Dim inputStream As FileStream
         Dim ClientSocket As TcpClient
         Dim NetworkStream1 As NetworkStream
-        Dim c, FSize As Long
+        Dim FSize As Long
         Dim tstr As String
         Dim Ex1 As System.Net.Sockets.SocketException
         Dim Ex2 As IOException
@@ -78,15 +78,14 @@ Public Class Form1
                 ReDim ReadByte(1024)
                 FNbyte = Encoding.Unicode.GetBytes(Path.GetFileName(FileName))
                 ReDim LenByte(7)
-                foutStream = New FileStream(FileName, FileMode.Open, FileAccess.Read) '読込オープン
+                inputStream = New FileStream(FileName, FileMode.Open, FileAccess.Read) '読込オープン
                 ClientSocket = New System.Net.Sockets.TcpClient(SendPCName, 15055)
                 NetworkStream1 = ClientSocket.GetStream
                 FSize = FileLen(FileName) 'ファイル長
                 ' Size goes out low byte first. For example, 1000 is sent as E8 03 00 00 00 00 00
                 ' 00.
                 For CellCount = 0 To LenByte.Length - 1
-                    c = FSize >> (CellCount * 8)
-                    LenByte(CellCount) = CByte(c And 255)
+                    LenByte(CellCount) = CByte((FSize >> (CellCount * 8)) And 255)
                 Next
                 ' The name must encode to at most 255 bytes (127 UTF-16 characters). Longer names
                 ' raise an exception and end up in the general error message.
@@ -94,12 +93,12 @@ Public Class Form1
                 NetworkStream1.Write(LenByte, 0, LenByte.Length)
                 Array.Copy(FNbyte, ReadByte, FNbyte.Length)
                 NetworkStream1.Write(ReadByte, 0, ReadByte.Length)
-                r = foutStream.Read(ReadByte, 0, ReadByte.Length)
+                r = inputStream.Read(ReadByte, 0, ReadByte.Length)
                 Do While r <> 0
                     NetworkStream1.Write(ReadByte, 0, r)
                     ' A read shorter than the buffer is taken as end of file and ends the loop.
                     If r < ReadByte.Length Then Exit Do
-                    r = foutStream.Read(ReadByte, 0, ReadByte.Length)
+                    r = inputStream.Read(ReadByte, 0, ReadByte.Length)
                 Loop
                 Exit Do
             Catch Ex1
@@ -112,13 +111,13 @@ Public Class Form1
                 tstr = "その他のエラーです" + vbCrLf + Ex3.ToString
                 Exit Do
             Finally
-                If Not foutStream Is Nothing Then
-                    foutStream.Close()
+                If Not inputStream Is Nothing Then
+                    inputStream.Close()
                 End If
                 If Not ClientSocket Is Nothing Then
                     ClientSocket.Close()
                 End If
-                foutStream = Nothing
+                inputStream = Nothing
                 ClientSocket = Nothing
             End Try
         Loop
