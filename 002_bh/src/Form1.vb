@@ -60,7 +60,7 @@ Public Class Form1
 
     Public Sub TransFile(ByVal FileName As String, ByVal SendPCName As String)
         Dim FNbyte(), ReadByte(), LenByte() As Byte
-        Dim CellCount, r As Integer
+        Dim i, r As Integer
         Dim inputStream As FileStream
         Dim ClientSocket As TcpClient
         Dim NetworkStream1 As NetworkStream
@@ -84,8 +84,8 @@ Public Class Form1
                 FSize = FileLen(FileName) 'ファイル長
                 ' Size goes out low byte first. For example, 1000 is sent as E8 03 00 00 00 00 00
                 ' 00.
-                For CellCount = 0 To LenByte.Length - 1
-                    LenByte(CellCount) = CByte((FSize >> (CellCount * 8)) And 255)
+                For i = 0 To LenByte.Length - 1
+                    LenByte(i) = CByte((FSize >> (i * 8)) And 255)
                 Next
                 ' The name must encode to at most 255 bytes (127 UTF-16 characters). Longer names
                 ' raise an exception and end up in the general error message.
