@@ -66,9 +66,6 @@ Public Class Form1
         Dim NetworkStream1 As NetworkStream
         Dim FSize As Long
         Dim tstr As String
-        Dim Ex1 As System.Net.Sockets.SocketException
-        Dim Ex2 As IOException
-        Dim Ex3 As Exception
 
         ' This loop runs once; every path leaves by Exit Do.
         Do
@@ -101,13 +98,13 @@ Public Class Form1
                     r = inputStream.Read(ReadByte, 0, ReadByte.Length)
                 Loop
                 Exit Do
-            Catch Ex1
+            Catch Ex1 As System.Net.Sockets.SocketException
                 tstr = "転送先の白穴に接続出来ません"
                 Exit Do
-            Catch Ex2
+            Catch Ex2 As IOException
                 tstr = "転送ファイルの読み込みでエラーが発生しました"
                 Exit Do
-            Catch Ex3
+            Catch Ex3 As Exception
                 tstr = "その他のエラーです" + vbCrLf + Ex3.ToString
                 Exit Do
             Finally
