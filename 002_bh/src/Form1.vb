@@ -29,7 +29,7 @@ Public Class Form1
         Try
             udpCl = New UDPClient2(15055)
             ReDim sendBytes(0)
-            udpCl.Send(sendBytes, 1, "255.255.255.255", 15055)
+            udpCl.Send(sendBytes, sendBytes.Length, "255.255.255.255", 15055)
             System.Threading.Thread.Sleep(1000)
             receiveBytes = udpCl.Receive(RemoteIpEndPoint)
             ' With no reply at all, SendName keeps its previous value.
