@@ -98,14 +98,14 @@ Public Class Form1
                     r = inputStream.Read(ReadByte, 0, ReadByte.Length)
                 Loop
                 Exit Do
-            Catch Ex1 As System.Net.Sockets.SocketException
+            Catch ex As System.Net.Sockets.SocketException
                 tstr = "転送先の白穴に接続出来ません"
                 Exit Do
-            Catch Ex2 As IOException
+            Catch ex As IOException
                 tstr = "転送ファイルの読み込みでエラーが発生しました"
                 Exit Do
-            Catch Ex3 As Exception
-                tstr = "その他のエラーです" + vbCrLf + Ex3.ToString
+            Catch ex As Exception
+                tstr = "その他のエラーです" + vbCrLf + ex.ToString
                 Exit Do
             Finally
                 If Not inputStream Is Nothing Then
