@@ -65,7 +65,7 @@ Public Class Form1
         Dim ClientSocket As TcpClient
         Dim NetworkStream1 As NetworkStream
         Dim FSize As Long
-        Dim tstr As String
+        Dim msg As String
 
         ' This loop runs once; every path leaves by Exit Do.
         Do
@@ -99,13 +99,13 @@ Public Class Form1
                 Loop
                 Exit Do
             Catch ex As System.Net.Sockets.SocketException
-                tstr = "転送先の白穴に接続出来ません"
+                msg = "転送先の白穴に接続出来ません"
                 Exit Do
             Catch ex As IOException
-                tstr = "転送ファイルの読み込みでエラーが発生しました"
+                msg = "転送ファイルの読み込みでエラーが発生しました"
                 Exit Do
             Catch ex As Exception
-                tstr = "その他のエラーです" + vbCrLf + ex.ToString
+                msg = "その他のエラーです" + vbCrLf + ex.ToString
                 Exit Do
             Finally
                 If Not inputStream Is Nothing Then
@@ -118,8 +118,8 @@ Public Class Form1
                 ClientSocket = Nothing
             End Try
         Loop
-        If tstr <> "" Then
-            MsgBox(tstr, MsgBoxStyle.Exclamation)
+        If msg <> "" Then
+            MsgBox(msg, MsgBoxStyle.Exclamation)
         End If
         rePaint_back(50)
     End Sub
