@@ -63,7 +63,7 @@ Public Class Form1
         Dim i, r As Integer
         Dim inputStream As FileStream
         Dim ClientSocket As TcpClient
-        Dim NetworkStream1 As NetworkStream
+        Dim ns As NetworkStream
         Dim FSize As Long
         Dim msg As String
 
@@ -77,7 +77,7 @@ Public Class Form1
                 ReDim LenByte(7)
                 inputStream = New FileStream(FileName, FileMode.Open, FileAccess.Read) '読込オープン
                 ClientSocket = New System.Net.Sockets.TcpClient(SendPCName, 15055)
-                NetworkStream1 = ClientSocket.GetStream
+                ns = ClientSocket.GetStream
                 FSize = FileLen(FileName) 'ファイル長
                 ' Size goes out low byte first. For example, 1000 is sent as E8 03 00 00 00 00 00
                 ' 00.
@@ -86,13 +86,13 @@ Public Class Form1
                 Next
                 ' The name must encode to at most 255 bytes (127 UTF-16 characters). Longer names
                 ' raise an exception and end up in the general error message.
-                NetworkStream1.WriteByte(CByte(FNbyte.Length))
-                NetworkStream1.Write(LenByte, 0, LenByte.Length)
+                ns.WriteByte(CByte(FNbyte.Length))
+                ns.Write(LenByte, 0, LenByte.Length)
                 Array.Copy(FNbyte, ReadByte, FNbyte.Length)
-                NetworkStream1.Write(ReadByte, 0, ReadByte.Length)
+                ns.Write(ReadByte, 0, ReadByte.Length)
                 r = inputStream.Read(ReadByte, 0, ReadByte.Length)
                 Do While r <> 0
-                    NetworkStream1.Write(ReadByte, 0, r)
+                    ns.Write(ReadByte, 0, r)
                     ' A read shorter than the buffer is taken as end of file and ends the loop.
                     If r < ReadByte.Length Then Exit Do
                     r = inputStream.Read(ReadByte, 0, ReadByte.Length)
