@@ -40,7 +40,7 @@ Public Class Form1
             If Me.IsHandleCreated Then Me.BeginInvoke(New Action(Of Integer)(AddressOf rePaint_back), sp)
             Return
         End If
-        Dim w2 As Integer
+        Dim d As Integer
         Dim w As Integer = Me.ClientSize.Width
         Dim h As Integer = Me.ClientSize.Height
         If w > 0 And h > 0 Then
@@ -48,14 +48,14 @@ Public Class Form1
             If imgForm IsNot Nothing Then imgForm.Dispose()
             imgForm = New Bitmap(w, h)
             If w < h Then
-                w2 = w - sp * 2
+                d = w - sp * 2
             Else
-                w2 = h - sp * 2
+                d = h - sp * 2
             End If
             gForm = Graphics.FromImage(imgForm)
             gForm.FillRectangle(Brushes.Black, 0, 0, w, h)
             If sp > 0 Then
-                gForm.FillEllipse(Brushes.White, CInt(w / 2 - w2 / 2), CInt(h / 2 - w2 / 2), w2, w2)
+                gForm.FillEllipse(Brushes.White, CInt(w / 2 - d / 2), CInt(h / 2 - d / 2), d, d)
             End If
             Me.Refresh()
         End If
