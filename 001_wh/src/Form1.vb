@@ -21,9 +21,9 @@ Public Class Form1
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         PutDir = "\Storage Card\"  '転送ファイルの保存先
-        Dim th2 As New System.Threading.Thread( _
+        Dim thTCP As New System.Threading.Thread( _
             New System.Threading.ThreadStart(AddressOf subTCPConnection))
-        th2.Start()    'TCPスレッド開始
+        thTCP.Start()    'TCPスレッド開始
         rePaint_back(50)   '背景描画
     End Sub
 
