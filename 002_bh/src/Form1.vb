@@ -170,7 +170,7 @@ Public Class Form1
     Private Sub Form1_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles MyBase.DragDrop
         If SendName <> "" Then
             Call rePaint_back(10)
-            F_DD(e)
+            setDropFile(e)
             Call TransFile(FN, SendName)
             Call rePaint_back(50)
         End If
@@ -181,7 +181,7 @@ Public Class Form1
         rePaint_back(50)
     End Sub
 
-    Public Sub F_DD(ByVal e As System.Windows.Forms.DragEventArgs)
+    Public Sub setDropFile(ByVal e As System.Windows.Forms.DragEventArgs)
         If e.Data.GetDataPresent(DataFormats.FileDrop) Then
             ' Only the first dropped file is sent.
             Me.FN = e.Data.GetData(DataFormats.FileDrop)(0)
