@@ -95,9 +95,9 @@ Public Class Holes
     Public Sub ClosingEndsTheListenerAndFreesThePort()
         siro.Close()
         Assert.True(WaitFor(Function() Not Listening()))
-        Dim l As New TcpListener(IPAddress.Any, 15055)
-        l.Start()
-        l.Stop()
+        Dim listener As New TcpListener(IPAddress.Any, 15055)
+        listener.Start()
+        listener.Stop()
         Call New UdpClient(15055).Close()
     End Sub
 

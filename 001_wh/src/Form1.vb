@@ -72,8 +72,8 @@ Public Class Form1
         Dim nRcvSize As Long        '受信済みサイズ
         Dim port As Integer = 15055   'ポート番号の設定
         Dim ipadd As IPAddress = System.Net.IPAddress.Any '任意のIPアドレスからの接続を受け付ける
-        Dim l As TcpListener
-        Dim t As TcpClient
+        Dim listener As TcpListener
+        Dim client As TcpClient
         Dim ns As NetworkStream
 
         Dim data As Byte() = New Byte(1024) {}
@@ -82,15 +82,15 @@ Public Class Form1
 
         Try
             thTCPC = "wait"
-            l = New TcpListener(ipadd, port)
-            l.Start()
+            listener = New TcpListener(ipadd, port)
+            listener.Start()
             UDPServer = New UDPClient2(port)
 
             While True
                 'データがあるか調べてみる
-                If l.Pending() = True Then
-                    t = l.AcceptTcpClient()
-                    ns = t.GetStream()
+                If listener.Pending() = True Then
+                    client = listener.AcceptTcpClient()
+                    ns = client.GetStream()
                     rePaint_back(10)     '円再描画
 
                     'ファイル名のバイト数の読み込み
@@ -121,7 +121,7 @@ Public Class Form1
                         outputStream.Close()
                     End If
                     ns.Close()
-                    t.Close()
+                    client.Close()
                     rePaint_back(50)     '円再描画
 
                 End If
@@ -153,16 +153,16 @@ Public Class Form1
             If ns IsNot Nothing Then
                 ns.Close()
             End If
-            If t IsNot Nothing Then
-                t.Close()
+            If client IsNot Nothing Then
+                client.Close()
             End If
             outputStream = Nothing
             ns = Nothing
-            t = Nothing
-            If l IsNot Nothing Then
-                l.Stop()
+            client = Nothing
+            If listener IsNot Nothing Then
+                listener.Stop()
             End If
-            l = Nothing
+            listener = Nothing
             If UDPServer IsNot Nothing Then
                 UDPServer.Close()
             End If
