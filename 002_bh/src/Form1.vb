@@ -6,7 +6,7 @@ Imports System.Net.Sockets
 Public Class Form1
 
     Public Sub New()
-        MyBase.New()
+        MyBase.new()
 
         'この呼び出しは Windows フォーム デザイナで必要です。
         InitializeComponent()
@@ -63,9 +63,9 @@ Public Class Form1
         Dim i, r As Integer
         Dim inputStream As FileStream
         Dim ClientSocket As TcpClient
-        Dim ns As NetworkStream
+        Dim NetworkStream1 As NetworkStream
         Dim FSize As Long
-        Dim msg As String
+        Dim tstr As String
 
         ' This loop runs once; every path leaves by Exit Do.
         Do
@@ -77,7 +77,7 @@ Public Class Form1
                 ReDim LenByte(7)
                 inputStream = New FileStream(FileName, FileMode.Open, FileAccess.Read) '読込オープン
                 ClientSocket = New System.Net.Sockets.TcpClient(SendPCName, 15055)
-                ns = ClientSocket.GetStream
+                NetworkStream1 = ClientSocket.GetStream
                 FSize = FileLen(FileName) 'ファイル長
                 ' Size goes out low byte first. For example, 1000 is sent as E8 03 00 00 00 00 00
                 ' 00.
@@ -86,26 +86,26 @@ Public Class Form1
                 Next
                 ' The name must encode to at most 255 bytes (127 UTF-16 characters). Longer names
                 ' raise an exception and end up in the general error message.
-                ns.WriteByte(CByte(FNbyte.Length))
-                ns.Write(LenByte, 0, LenByte.Length)
+                NetworkStream1.WriteByte(CByte(FNbyte.Length))
+                NetworkStream1.Write(LenByte, 0, LenByte.Length)
                 Array.Copy(FNbyte, ReadByte, FNbyte.Length)
-                ns.Write(ReadByte, 0, ReadByte.Length)
+                NetworkStream1.Write(ReadByte, 0, ReadByte.Length)
                 r = inputStream.Read(ReadByte, 0, ReadByte.Length)
                 Do While r <> 0
-                    ns.Write(ReadByte, 0, r)
+                    NetworkStream1.Write(ReadByte, 0, r)
                     ' A read shorter than the buffer is taken as end of file and ends the loop.
                     If r < ReadByte.Length Then Exit Do
                     r = inputStream.Read(ReadByte, 0, ReadByte.Length)
                 Loop
                 Exit Do
             Catch ex As System.Net.Sockets.SocketException
-                msg = "転送先の白穴に接続出来ません"
+                tstr = "転送先の白穴に接続出来ません"
                 Exit Do
             Catch ex As IOException
-                msg = "転送ファイルの読み込みでエラーが発生しました"
+                tstr = "転送ファイルの読み込みでエラーが発生しました"
                 Exit Do
             Catch ex As Exception
-                msg = "その他のエラーです" + vbCrLf + ex.ToString
+                tstr = "その他のエラーです" + vbCrLf + ex.ToString
                 Exit Do
             Finally
                 If Not inputStream Is Nothing Then
@@ -118,8 +118,8 @@ Public Class Form1
                 ClientSocket = Nothing
             End Try
         Loop
-        If msg <> "" Then
-            MsgBox(msg, MsgBoxStyle.Exclamation)
+        If tstr <> "" Then
+            MsgBox(tstr, MsgBoxStyle.Exclamation)
         End If
         rePaint_back(50)
     End Sub
